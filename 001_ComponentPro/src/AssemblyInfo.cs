@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics.CodeAnalysis;
 using System.Reflection;
+using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Security;
 using System.Security.Permissions;
@@ -14,6 +15,7 @@ using ComponentPro;
 [assembly: CLSCompliant(true)]
 [assembly: ComVisible(false)]
 [assembly: AllowPartiallyTrustedCallers]
+[assembly: InternalsVisibleTo("ComponentPro.Telnet.Tests")]
 [assembly: SecurityRules(SecurityRuleSet.Level2, SkipVerificationInFullTrust = true)]
 [assembly: SuppressMessage("Microsoft.Design", "CA1020:AvoidNamespacesWithFewTypes",
                            Scope="namespace", Target="ComponentPro.Net")]

@@ -17,7 +17,7 @@ namespace ComponentPro.Net.Terminal
 		/// Same storage rule as in the terminal class: Proxy creates a WebProxyEx lazily and casts
 		/// back with 'as'.
 		/// </summary>
-		internal global::c_X webProxy;
+		internal ProxyBase webProxy;
 
 		/// <summary>
 		/// Written by the ServerName setter, by the four-argument constructor and by
@@ -39,7 +39,7 @@ namespace ComponentPro.Net.Terminal
 		/// Constructs a new instance of the <see cref="TelnetShell"/> class.
 		/// </summary>
 		public TelnetShell()
-			: base(c_GKA.None)
+			: base(TelnetChannelBase.None)
 		{
 		}
 
@@ -114,13 +114,13 @@ namespace ComponentPro.Net.Terminal
 		/// The <paramref name="serverPort"/> is out of the range of valid port values.
 		/// </exception>		
 		public TelnetShell(String serverName, int serverPort, WebProxyEx proxy, int timeout)
-			: base(new c_IMA(proxy, serverName, serverPort, timeout))
+			: base(new TelnetChannel(proxy, serverName, serverPort, timeout))
 		{
 			// Keeps the values also handed to the base connection object, so a later parameterless
 			// Connect() reuses them.
 			host = serverName;
 			port = serverPort;
-			// Stored so that every Connect overload passes the same Timeout to c_IMA. The three
+			// Stored so that every Connect overload passes the same Timeout to TelnetChannel. The three
 			// shorter constructors pass 60000 ms.
 			Timeout = timeout;
 		}
@@ -153,12 +153,12 @@ namespace ComponentPro.Net.Terminal
 		/// </exception>
 		public void Connect()
 		{
-			// The state becomes Connecting first. If c_W3C throws, this method does not set
+			// The state becomes Connecting first. If ConnectProcessor throws, this method does not set
 			// Connected.
-			c_Z8E(ShellSessionState.Connecting);
+			SetState(ShellSessionState.Connecting);
 			// Uses the Proxy getter, so a default WebProxyEx is created when none was assigned.
-			c_W3C(new c_IMA(Proxy, host, port, Timeout));
-			c_Z8E(ShellSessionState.Connected);
+			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			SetState(ShellSessionState.Connected);
 		}
 
 		/// <summary>
@@ -199,10 +199,10 @@ namespace ComponentPro.Net.Terminal
 			// these values even if the connection then fails.
 			host = serverName;
 			port = serverPort;
-			c_Z8E(ShellSessionState.Connecting);
-			// Same sequence as Connect(): a fresh c_IMA built from the updated fields.
-			c_W3C(new c_IMA(Proxy, host, port, Timeout));
-			c_Z8E(ShellSessionState.Connected);
+			SetState(ShellSessionState.Connecting);
+			// Same sequence as Connect(): a fresh TelnetChannel built from the updated fields.
+			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			SetState(ShellSessionState.Connected);
 		}
 
 		/// <summary>
@@ -280,9 +280,9 @@ namespace ComponentPro.Net.Terminal
 				{
 					throw new ArgumentException("Hostname cannot be empty.", "value");
 				}
-				// A value that c_MA.c_RVC rejects throws before assignment, so the previous host
+				// A value that CommonShellAlgorithmHelper.IsValidServer rejects throws before assignment, so the previous host
 				// is kept.
-				if (!global::c_MA.c_RVC(value))
+				if (!CommonShellAlgorithmHelper.IsValidServer(value))
 				{
 					throw new ArgumentException("Hostname is invalid.", "value");
 				}
@@ -383,11 +383,11 @@ namespace ComponentPro.Net.Terminal
 
 
 		/// <summary>
-		/// Runs MethodsValidator over the c_PMA method table used by the async calls.
+		/// Runs MethodsValidator over the TelnetShellMethods method table used by the async calls.
 		/// </summary>
 		internal static String ValidateMethods()
 		{
-			return MethodsValidator.Validate(typeof(c_PMA));
+			return MethodsValidator.Validate(typeof(TelnetShellMethods));
 		}
 
 		/// <summary>
@@ -460,8 +460,8 @@ namespace ComponentPro.Net.Terminal
 		public IAsyncResult BeginConnect(String serverName, int serverPort, AsyncCallback callback, object state)
 		{
 			// The array holds serverName, then serverPort, in the order Connect(string, int) takes
-			// them. EndConnect must pass the same c_PMA.c_JNC.
-			return global::c_AMA.c_JUC(this, callback, state, c_PMA.c_JNC, new object[] {serverName, serverPort});
+			// them. EndConnect must pass the same TelnetShellMethods.ConnectMethod.
+			return AsyncMethodInvoker.BeginInvoke(this, callback, state, TelnetShellMethods.ConnectMethod, new object[] {serverName, serverPort});
 		}
 
 		/// <summary>
@@ -636,8 +636,8 @@ namespace ComponentPro.Net.Terminal
 		/// </exception>
 		public void EndConnect(IAsyncResult asyncResult)
 		{
-			// Names the same c_PMA.c_JNC that BeginConnect passed.
-			global::c_AMA.c_MUC(this, asyncResult, c_PMA.c_JNC);
+			// Names the same TelnetShellMethods.ConnectMethod that BeginConnect passed.
+			AsyncMethodInvoker.EndInvoke(this, asyncResult, TelnetShellMethods.ConnectMethod);
 		}
 
 		/// <summary>
@@ -685,8 +685,8 @@ namespace ComponentPro.Net.Terminal
 		public IAsyncResult BeginDisconnect(AsyncCallback callback, object state)
 		{
 			// Empty argument array, because Disconnect() takes no parameters. EndDisconnect must
-			// pass the same c_PMA.c_IHF.
-			return global::c_AMA.c_JUC(this, callback, state, c_PMA.c_IHF, new object[0]);
+			// pass the same TelnetShellMethods.DisconnectMethod.
+			return AsyncMethodInvoker.BeginInvoke(this, callback, state, TelnetShellMethods.DisconnectMethod, new object[0]);
 		}
 
 		/// <summary>
@@ -745,8 +745,8 @@ namespace ComponentPro.Net.Terminal
 		/// </exception>
 		public void EndDisconnect(IAsyncResult asyncResult)
 		{
-			// Names the same c_PMA.c_IHF that BeginDisconnect passed.
-			global::c_AMA.c_MUC(this, asyncResult, c_PMA.c_IHF);
+			// Names the same TelnetShellMethods.DisconnectMethod that BeginDisconnect passed.
+			AsyncMethodInvoker.EndInvoke(this, asyncResult, TelnetShellMethods.DisconnectMethod);
 		}
 	}
 }

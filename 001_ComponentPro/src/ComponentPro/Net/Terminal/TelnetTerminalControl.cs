@@ -108,8 +108,8 @@ namespace ComponentPro.Net.Terminal
             SetState(ShellSessionState.Connecting);
 
             ConnectProcessor(
-                                new KernelAlgorithms(
-                                    Proxy, server, this._port, Timeout, SshTerminalType.Dumb,
+                                new TelnetChannel(
+                                    Proxy, server, this._port, Timeout, TerminalEmulation.Dumb,
                                     TerminalBuffer, Columns, Rows));
 
             SetState(ShellSessionState.Connected);

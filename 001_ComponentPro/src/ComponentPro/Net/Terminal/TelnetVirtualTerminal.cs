@@ -19,7 +19,7 @@ namespace ComponentPro.Net.Terminal
 		/// Typed as the internal proxy type. The Proxy getter casts it back with 'as', so a value
 		/// here that is not a WebProxyEx reads back through Proxy as null.
 		/// </summary>
-		internal global::c_X webProxy;
+		internal ProxyBase webProxy;
 
 		/// <summary>
 		/// Starts as null. The ServerName setter never stores null or blanks, but Connect passes
@@ -110,7 +110,7 @@ namespace ComponentPro.Net.Terminal
 			// Every BeginConnect overload ends here. The MethodInfo names the operation, and the
 			// empty argument array matches the parameterless Connect(). EndConnect must pass the
 			// same MethodInfo.
-			return global::c_AMA.c_JUC(this, callback, state, TelnetVirtualTerminalMethods.ConnectMethod, new object[0]);
+			return AsyncMethodInvoker.BeginInvoke(this, callback, state, TelnetVirtualTerminalMethods.ConnectMethod, new object[0]);
 		}
 
 		/// <summary>
@@ -236,7 +236,7 @@ namespace ComponentPro.Net.Terminal
 		{
 			// Empty argument array, because Disconnect() takes no parameters. EndDisconnect must
 			// pass the same DisconnectMethod.
-			return global::c_AMA.c_JUC(this, callback, state, TelnetVirtualTerminalMethods.DisconnectMethod, new object[0]);
+			return AsyncMethodInvoker.BeginInvoke(this, callback, state, TelnetVirtualTerminalMethods.DisconnectMethod, new object[0]);
 		}
 
 		/// <summary>
@@ -298,7 +298,7 @@ namespace ComponentPro.Net.Terminal
 		{
 			// Names ConnectMethod, the same handle BeginConnect passed, so the End call identifies
 			// the operation it finishes.
-			global::c_AMA.c_MUC(this, asyncResult, TelnetVirtualTerminalMethods.ConnectMethod);
+			AsyncMethodInvoker.EndInvoke(this, asyncResult, TelnetVirtualTerminalMethods.ConnectMethod);
 		}
 
 		/// <summary>
@@ -319,7 +319,7 @@ namespace ComponentPro.Net.Terminal
 		public void EndDisconnect(IAsyncResult asyncResult)
 		{
 			// Names DisconnectMethod, the same handle BeginDisconnect passed.
-			global::c_AMA.c_MUC(this, asyncResult, TelnetVirtualTerminalMethods.DisconnectMethod);
+			AsyncMethodInvoker.EndInvoke(this, asyncResult, TelnetVirtualTerminalMethods.DisconnectMethod);
 		}
 		/// <summary>
 		/// Guards only the lazy creation and the replacement of webProxy in Proxy.
@@ -404,14 +404,14 @@ namespace ComponentPro.Net.Terminal
 		{
 			// The state becomes Connecting before the connection object is built. If the call
 			// below throws, this method does not set Connected.
-			c_Z8E(ShellSessionState.Connecting);
+			SetState(ShellSessionState.Connecting);
 			// Reads Proxy rather than the field, so a default WebProxyEx exists even if none was
 			// assigned. Host, port, Timeout, Columns and Rows are taken as they are at this
 			// moment.
-			c_SSC(new c_IMA(Proxy, host, port, Timeout, c_ZJA.Vt100,
-				c_Z7A, Columns, Rows));
+			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout, TerminalEmulation.Vt100,
+				TerminalBuffer, Columns, Rows));
 			// Reached only when the connect call returns without throwing.
-			c_Z8E(ShellSessionState.Connected);
+			SetState(ShellSessionState.Connected);
 		}
 
 		/// <summary>
@@ -426,7 +426,7 @@ namespace ComponentPro.Net.Terminal
 		/// </exception>
 		public void Disconnect()
 		{
-			c_EBS();
+			Close();
 		}
 
 		#region Public properties
@@ -456,9 +456,9 @@ namespace ComponentPro.Net.Terminal
 				{
 					throw new ArgumentException("Hostname cannot be empty.", "value");
 				}
-				// A value that c_MA.c_RVC rejects throws before assignment, so the previous host
+				// A value that CommonShellAlgorithmHelper.IsValidServer rejects throws before assignment, so the previous host
 				// is kept.
-				if (!global::c_MA.c_RVC(value))
+				if (!CommonShellAlgorithmHelper.IsValidServer(value))
 				{
 					throw new ArgumentException("Hostname is invalid.", "value");
 				}
