@@ -32,7 +32,7 @@ namespace ComponentPro.Net
 
         internal override ProxySocket CreateSocket()
         {
-            return new DirectSocket();
+            return ProxyType == ProxyType.None ? new DirectSocket() : new WebProxySocket(this);
         }
     }
 

@@ -95,11 +95,19 @@ namespace ComponentPro.Net
                 if (_channel != null && _channel.GetState() == ChannelState.Open)
                 {
                     channel.Close();
-                    SetState(ShellSessionState.Connected);
                     throw new TelnetException(TelnetExceptionResourceStrings.AlreadyConnected);
                 }
                 _channel = channel;
             }
+        }
+
+        /// <summary>
+        /// Ends a connect that failed: the state goes back to Connected while an earlier session is
+        /// open, else to Disconnected.
+        /// </summary>
+        internal void EndFailedConnect()
+        {
+            SetState(Channel != null ? ShellSessionState.Connected : ShellSessionState.Disconnected);
         }
 
         /// <summary>

@@ -153,11 +153,19 @@ namespace ComponentPro.Net.Terminal
 		/// </exception>
 		public void Connect()
 		{
-			// The state becomes Connecting first. If ConnectProcessor throws, this method does not set
-			// Connected.
+			// The state becomes Connecting first. If ConnectProcessor throws, EndFailedConnect sets it
+			// back.
 			SetState(ShellSessionState.Connecting);
-			// Uses the Proxy getter, so a default WebProxyEx is created when none was assigned.
-			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			try
+			{
+				// Uses the Proxy getter, so a default WebProxyEx is created when none was assigned.
+				ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			}
+			catch
+			{
+				EndFailedConnect();
+				throw;
+			}
 			SetState(ShellSessionState.Connected);
 		}
 
@@ -200,8 +208,16 @@ namespace ComponentPro.Net.Terminal
 			host = serverName;
 			port = serverPort;
 			SetState(ShellSessionState.Connecting);
-			// Same sequence as Connect(): a fresh TelnetChannel built from the updated fields.
-			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			try
+			{
+				// Same sequence as Connect(): a fresh TelnetChannel built from the updated fields.
+				ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
+			}
+			catch
+			{
+				EndFailedConnect();
+				throw;
+			}
 			SetState(ShellSessionState.Connected);
 		}
 

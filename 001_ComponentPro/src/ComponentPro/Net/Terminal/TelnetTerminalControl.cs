@@ -107,10 +107,18 @@ namespace ComponentPro.Net.Terminal
             // State unchanged.
             SetState(ShellSessionState.Connecting);
 
-            ConnectProcessor(
-                                new TelnetChannel(
-                                    Proxy, server, this._port, Timeout, TerminalEmulation.Dumb,
-                                    TerminalBuffer, Columns, Rows));
+            try
+            {
+                ConnectProcessor(
+                                    new TelnetChannel(
+                                        Proxy, server, this._port, Timeout, TerminalEmulation.Dumb,
+                                        TerminalBuffer, Columns, Rows));
+            }
+            catch
+            {
+                EndFailedConnect();
+                throw;
+            }
 
             SetState(ShellSessionState.Connected);
 

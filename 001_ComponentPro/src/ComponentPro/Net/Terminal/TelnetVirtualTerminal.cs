@@ -403,13 +403,21 @@ namespace ComponentPro.Net.Terminal
 		public void Connect()
 		{
 			// The state becomes Connecting before the connection object is built. If the call
-			// below throws, this method does not set Connected.
+			// below throws, EndFailedConnect sets it back.
 			SetState(ShellSessionState.Connecting);
-			// Reads Proxy rather than the field, so a default WebProxyEx exists even if none was
-			// assigned. Host, port, Timeout, Columns and Rows are taken as they are at this
-			// moment.
-			ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout, TerminalEmulation.Vt100,
-				TerminalBuffer, Columns, Rows));
+			try
+			{
+				// Reads Proxy rather than the field, so a default WebProxyEx exists even if none was
+				// assigned. Host, port, Timeout, Columns and Rows are taken as they are at this
+				// moment.
+				ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout, TerminalEmulation.Vt100,
+					TerminalBuffer, Columns, Rows));
+			}
+			catch
+			{
+				EndFailedConnect();
+				throw;
+			}
 			// Reached only when the connect call returns without throwing.
 			SetState(ShellSessionState.Connected);
 		}

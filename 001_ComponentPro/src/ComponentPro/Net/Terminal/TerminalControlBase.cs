@@ -116,6 +116,11 @@ namespace ComponentPro.Net.Terminal
             _session.ConnectProcessor(channel);
         }
 
+        internal void EndFailedConnect()
+        {
+            _session.EndFailedConnect();
+        }
+
         /// <summary>
         /// Closes the session, if any, and sets the state to Disconnected.
         /// </summary>
