@@ -99,7 +99,7 @@ namespace ComponentPro.Net.Terminal
 
         internal bool AutoWrap { get; set; }
 
-        internal bool ApplicationCursorKeys { get; private set; }
+        internal bool ApplicationCursorKeys { get; set; }
 
         internal int HistoryLength
         {

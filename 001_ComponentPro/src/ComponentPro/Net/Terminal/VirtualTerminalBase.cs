@@ -63,6 +63,11 @@ namespace ComponentPro.Net.Terminal
             set { _encoding = value; }
         }
 
+        /// <summary>
+        /// Gets called on the reader's thread with each piece of text the server sends.
+        /// </summary>
+        internal Action<string> Received;
+
         internal override void ConnectProcessor(TelnetChannelBase channel)
         {
             base.ConnectProcessor(channel);
@@ -105,6 +110,11 @@ namespace ComponentPro.Net.Terminal
                     }
                     string text = new string(chars, 0, decoder.GetChars(buffer, 0, count, chars, 0));
                     _screen.Write(text);
+                    Action<string> received = Received;
+                    if (received != null)
+                    {
+                        received(text);
+                    }
                 }
             }
             catch (Exception)
