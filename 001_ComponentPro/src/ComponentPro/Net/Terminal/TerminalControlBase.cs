@@ -166,6 +166,8 @@ namespace ComponentPro.Net.Terminal
         {
             if (disposing)
             {
+                // A disposed control raises no more events.
+                _session.StateChanged -= SessionStateChanged;
                 _session.Close();
             }
             base.Dispose(disposing);
