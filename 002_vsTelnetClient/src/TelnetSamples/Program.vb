@@ -8,6 +8,8 @@ Namespace TelnetSamples
         ''' The main entry point for the application.
         ''' </summary>
         <STAThread()> Public Shared Sub Main()
+            ' Supplies the code pages that TerminalPage lists and the runtime lacks.
+            System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
             Application.Run(New MainForm())

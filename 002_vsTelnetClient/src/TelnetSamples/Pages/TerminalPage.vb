@@ -74,7 +74,7 @@ Namespace TelnetSamples.Pages
                 For i As Integer = 0 To _encodingNames.Length - 1
                     Dim encodingName As String = _encodingNames(i)
 
-                    If encodingName = _ctrl.Encoding.BodyName Then
+                    If String.Equals(encodingName, _ctrl.Encoding.WebName, StringComparison.OrdinalIgnoreCase) Then
                         Me.cbxEncoding.SelectedIndex = i
                     End If
                 Next
