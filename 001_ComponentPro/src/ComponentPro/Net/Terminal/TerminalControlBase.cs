@@ -503,7 +503,8 @@ namespace ComponentPro.Net.Terminal
                 return;
             }
             ImageFormat[] imageFormats = { ImageFormat.Bmp, ImageFormat.Gif, null, ImageFormat.Jpeg, ImageFormat.Png, ImageFormat.Tiff };
-            using (Bitmap bitmap = new Bitmap(GetSize(Columns, Rows).Width, GetSize(Columns, Rows).Height))
+            Size size = GetSize(Columns, Rows);
+            using (Bitmap bitmap = new Bitmap(size.Width, size.Height))
             {
                 using (Graphics graphics = Graphics.FromImage(bitmap))
                 {
