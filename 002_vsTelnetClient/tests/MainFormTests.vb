@@ -5,9 +5,9 @@ Public Class MainFormTests
     Private Const Esc As String = ChrW(27)
 
     Shared Sub New()
-        ' The saved settings go to a registry of the tests' own, and the code pages come as Program.Main adds them.
-        Environment.SetEnvironmentVariable("HOME", IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName)
+        ' The code pages come as Program.Main adds them; test.runsettings gives the saved settings a home of their own.
         Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\LANVITRO\TelnetClient", False)
     End Sub
 
     Private Shared Function Start() As MainForm
