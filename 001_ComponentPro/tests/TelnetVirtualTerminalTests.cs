@@ -13,6 +13,15 @@ namespace ComponentPro.Telnet.Tests
             return screen;
         }
 
+        private static TelnetVirtualTerminal Connected(TestServer server)
+        {
+            TelnetVirtualTerminal terminal = new TelnetVirtualTerminal(80, 24);
+            terminal.ServerName = "127.0.0.1";
+            terminal.ServerPort = server.Port;
+            terminal.Connect();
+            return terminal;
+        }
+
         [Fact]
         public void ConnectShowsTheServersOutputUntilDisconnect()
         {
@@ -47,10 +56,7 @@ namespace ComponentPro.Telnet.Tests
         {
             using (TestServer server = new TestServer())
             {
-                TelnetVirtualTerminal terminal = new TelnetVirtualTerminal(80, 24);
-                terminal.ServerName = "127.0.0.1";
-                terminal.ServerPort = server.Port;
-                terminal.Connect();
+                TelnetVirtualTerminal terminal = Connected(server);
                 ShellSessionStateChangedEventArgs change = null;
                 terminal.StateChanged += (s, e) => change = e;
                 server[0].Close();
@@ -65,10 +71,7 @@ namespace ComponentPro.Telnet.Tests
         {
             using (TestServer server = new TestServer())
             {
-                TelnetVirtualTerminal terminal = new TelnetVirtualTerminal(80, 24);
-                terminal.ServerName = "127.0.0.1";
-                terminal.ServerPort = server.Port;
-                terminal.Connect();
+                TelnetVirtualTerminal terminal = Connected(server);
                 server[0].Send("ab\r\n\x1b[6n\x1b[5n\x1b[c");
                 server[0].WaitFor("\x1b[2;1R\x1b[0n\x1b[?1;2c");
                 terminal.Disconnect();
