@@ -1,4 +1,6 @@
 using System.Collections.Generic;
+using System.Diagnostics;
+using System.Threading;
 using ComponentPro.Net.Terminal;
 using Xunit;
 
@@ -63,6 +65,26 @@ namespace ComponentPro.Telnet.Tests
                 Wait.Until(() => change != null);
                 Assert.Equal(ShellSessionState.Connected, change.OldState);
                 Assert.Equal(ShellSessionState.Disconnected, terminal.State);
+            }
+        }
+
+        [Fact]
+        public void SendsAndDisconnectDoNotWaitForTheReader()
+        {
+            using (TestServer server = new TestServer())
+            {
+                TelnetVirtualTerminal terminal = Connected(server);
+                Stopwatch watch = Stopwatch.StartNew();
+                for (int i = 0; i < 50; i++)
+                {
+                    terminal.Send("x");
+                    Thread.Sleep(20);
+                }
+                server[0].WaitFor(new string('x', 50));
+                Assert.InRange(watch.ElapsedMilliseconds, 0, 5000);
+                watch.Restart();
+                terminal.Disconnect();
+                Assert.InRange(watch.ElapsedMilliseconds, 0, 2000);
             }
         }
 

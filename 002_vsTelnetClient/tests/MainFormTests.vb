@@ -107,6 +107,25 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub TypedKeysReachTheServerAtOnceAndLogoutReturnsAtOnce()
+        Using server As New TelnetServer(), form As MainForm = Connect(server)
+            WaitFor(Function() form.tsbLogout.Visible)
+            Dim press As Reflection.MethodInfo = GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Dim watch As Stopwatch
+            For Each key As Char In "typed"
+                watch = Stopwatch.StartNew()
+                press.Invoke(form.tc, {New KeyPressEventArgs(key)})
+                WaitFor(Function() server.Received.EndsWith(key))
+                ' Before the next key, as a user types.
+                Assert.InRange(watch.ElapsedMilliseconds, 0, 200)
+            Next
+            watch = Stopwatch.StartNew()
+            Click(form, "Logout")
+            Assert.InRange(watch.ElapsedMilliseconds, 0, 1000)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SettingsShowApplyResetAndCancel()
         Using form As MainForm = Start()
             form.tc.TerminalName = "before"

@@ -88,14 +88,16 @@ namespace ComponentPro.Net.Terminal
             {
                 while (true)
                 {
-                    // Short polls leave the channel free for sending in between.
-                    PollResult result = channel.Poll(50000);
+                    // Poll(0) holds the channel's lock only for a moment, and the reader waits
+                    // between polls without it, so a send or a close never waits for the reader.
+                    PollResult result = channel.Poll(0);
                     if (result == PollResult.Closed)
                     {
                         break;
                     }
                     if (result != PollResult.DataAvailable)
                     {
+                        Thread.Sleep(10);
                         continue;
                     }
                     int count = channel.Receive(buffer, 0, buffer.Length);
