@@ -109,8 +109,8 @@ namespace ComponentPro.Telnet.Tests
             Assert.Equal("\n  9\n\n", Screen("123456\r\n789\u001b[2;2H\u001b[1J").ToString());
             Assert.Equal("12\n   456\n\nx", Screen("123456\r\n123456\r\n123456\r\nx\u001b[1;3H\u001b[K\u001b[2;3H\u001b[1K\u001b[3;3H\u001b[2K").ToString());
             Assert.Equal("1  456\n1456\n1  23456\n", Screen("123456\u001b[1;2H\u001b[2X\r\n123456\u001b[2;2H\u001b[2P\r\n123456\u001b[3;2H\u001b[2@").ToString());
-            Assert.Equal("a\nc\n\n", Screen("a\r\nb\r\nc\u001b[2;1H\u001b[M").ToString());
-            Assert.Equal("a\n\nb\n", Screen("a\r\nb\u001b[2;1H\u001b[L").ToString());
+            Assert.Equal("a\nx\n\n", Screen("a\r\nb\r\nc\u001b[2;2H\u001b[Mx").ToString());
+            Assert.Equal("a\nx\nb\n", Screen("a\r\nb\u001b[2;2H\u001b[Lx").ToString());
             Assert.Equal("ab\n\n  x\n", Screen("a\u001b7\u001b[3;3Hx\u001b8b").ToString());
             Assert.Equal("a       b", Screen("a\tb").ToString().Split('\n')[0]);
         }
@@ -118,13 +118,14 @@ namespace ComponentPro.Telnet.Tests
         [Fact]
         public void GraphicRenditionSetsCellAttributes()
         {
-            TerminalScreen screen = Screen("\u001b[1;4;31;42ma\u001b[7;39mb\u001b[0mc\u001b[38;5;4;48;5;200md\u001b[22;24;27;49me\r\n\u001b[44m\u001b[K");
+            TerminalScreen screen = Screen("\u001b[1;4;31;42ma\u001b[7;39mb\u001b[0mc\u001b[38;5;4;48;5;200md\u001b[22;24;27;49me\u001b[38;2;0;1;7mf\r\n\u001b[44m\u001b[K");
             TerminalScreen.Cell[] line = screen.GetLine(0);
             Assert.Equal(TerminalScreen.Bold | TerminalScreen.Underline | 2 | (3 << 4), line[0].Attributes);
             Assert.Equal(TerminalScreen.Bold | TerminalScreen.Underline | TerminalScreen.Reverse | (3 << 4), line[1].Attributes);
             Assert.Equal(0, line[2].Attributes);
             Assert.Equal(5, line[3].Attributes);
             Assert.Equal(5, line[4].Attributes);
+            Assert.Equal(5, line[5].Attributes);
             Assert.Equal(5 << 4, screen.GetLine(1)[9].Attributes);
         }
 
@@ -148,6 +149,13 @@ namespace ComponentPro.Telnet.Tests
             Assert.Equal("abcd\nef\n", Screen("abcdef", 4, 3).ToString());
             Assert.Equal("abcd\n\n", Screen("abcd", 4, 3).ToString());
             Assert.Equal("abcf\n\n", Screen("\u001b[?7labcdef", 4, 3).ToString());
+            Assert.Equal("abcd\ne\n", Screen("abcd\u001b[0me", 4, 3).ToString());
+        }
+
+        [Fact]
+        public void LineDrawingSetDrawsBoxesUntilAsciiReturns()
+        {
+            Assert.Equal("\u250c\u2500\u2510q\u2502x", Screen("\u001b(0lqk\u001b(Bq\u001b)0\u000ex\u000fx").ToString().Split('\n')[0]);
         }
     }
 }

@@ -46,6 +46,15 @@ namespace ComponentPro.Net.Terminal
         private int _savedAttributes;
         private ParserState _state;
         private char _prefix;
+        private readonly bool[] _lineDrawing = new bool[2];
+        private int _characterSet;
+
+        /// <summary>
+        /// The DEC special graphics for the characters from '_' to '~' while the line-drawing set is in use.
+        /// </summary>
+        private const string LineDrawingCharacters =
+            "\u00a0\u25c6\u2592\u2409\u240c\u240d\u240a\u00b0\u00b1\u2424\u240b\u2518\u2510\u250c\u2514\u253c" +
+            "\u23ba\u23bb\u2500\u23bc\u23bd\u251c\u2524\u2534\u252c\u2502\u2264\u2265\u03c0\u2260\u00a3\u00b7";
 
         internal TerminalScreen(int columns, int rows, int historyMaxLength)
         {
@@ -183,6 +192,8 @@ namespace ComponentPro.Net.Terminal
                 _bottom = _rows - 1;
                 _wrapPending = false;
                 _state = ParserState.Text;
+                _lineDrawing[0] = _lineDrawing[1] = false;
+                _characterSet = 0;
                 CursorVisible = true;
                 ApplicationCursorKeys = false;
             }
@@ -294,6 +305,11 @@ namespace ComponentPro.Net.Terminal
 
                 case ParserState.Skip:
                     _state = ParserState.Text;
+                    if (_prefix != '#')
+                    {
+                        // ESC ( selects the set G0, ESC ) the set G1; '0' is the line-drawing set.
+                        _lineDrawing[_prefix == '(' ? 0 : 1] = c == '0';
+                    }
                     break;
             }
         }
@@ -321,6 +337,12 @@ namespace ComponentPro.Net.Terminal
                     _column = 0;
                     _wrapPending = false;
                     break;
+                case '\x0e':
+                    _characterSet = 1;
+                    break;
+                case '\x0f':
+                    _characterSet = 0;
+                    break;
             }
         }
 
@@ -330,6 +352,10 @@ namespace ComponentPro.Net.Terminal
             {
                 _column = 0;
                 LineFeed();
+            }
+            if (_lineDrawing[_characterSet] && c >= '_' && c <= '~')
+            {
+                c = LineDrawingCharacters[c - '_'];
             }
             _lines[_row][_column].Char = c;
             _lines[_row][_column].Attributes = _attributes;
@@ -358,7 +384,8 @@ namespace ComponentPro.Net.Terminal
                 case '(':
                 case ')':
                 case '#':
-                    // A character set or line size selection: its one argument is skipped.
+                    // A character set or line size selection: its one argument comes next.
+                    _prefix = c;
                     _state = ParserState.Skip;
                     break;
                 case '7':
@@ -401,7 +428,6 @@ namespace ComponentPro.Net.Terminal
                 int.TryParse(texts[i], out p[i]);
             }
             int n = Math.Max(1, p[0]);
-            _wrapPending = false;
 
             if (_prefix == '?')
             {
@@ -417,6 +443,11 @@ namespace ComponentPro.Net.Terminal
             if (_prefix != '\0')
             {
                 return;
+            }
+            // Only the sequences that move the cursor end a pending wrap.
+            if ("ABeCaDEFG`dHfLMr".IndexOf(command) >= 0)
+            {
+                _wrapPending = false;
             }
 
             switch (command)
@@ -489,12 +520,14 @@ namespace ComponentPro.Net.Terminal
                     if (_row >= _top && _row <= _bottom)
                     {
                         ScrollDown(_row, n);
+                        _column = 0;
                     }
                     break;
                 case 'M':
                     if (_row >= _top && _row <= _bottom)
                     {
                         ScrollUp(_row, n);
+                        _column = 0;
                     }
                     break;
                 case '@':
@@ -635,6 +668,11 @@ namespace ComponentPro.Net.Terminal
                         ? (_attributes & ~ForeMask) | color
                         : (_attributes & ~BackMask) | (color << 4);
                     i += 2;
+                }
+                else if ((code == 38 || code == 48) && i + 1 < count && p[i + 1] == 2)
+                {
+                    // A colour given as red, green and blue has no place in the palette: the colour stays.
+                    i += 4;
                 }
             }
         }
