@@ -1,6 +1,7 @@
 using System;
 using System.Reflection;
 using System.Threading;
+using ComponentPro.Net;
 using ComponentPro.Net.Terminal;
 using Xunit;
 
@@ -40,8 +41,9 @@ namespace ComponentPro.Telnet.Tests
         [Fact]
         public void PortWithoutServerGivesTelnetException()
         {
-            // Nothing listens on 23, the port Connect(host) takes and stores.
+            // Connect(host) takes and stores port 23; it goes through a proxy on port 0, where nothing can listen.
             TelnetShell shell = new TelnetShell();
+            shell.Proxy = new WebProxyEx { Server = "127.0.0.1", Port = 0, ProxyType = ProxyType.HttpConnect };
             Assert.Throws<TelnetException>(() => shell.Connect("127.0.0.1"));
             Assert.Equal(23, shell.ServerPort);
             Assert.NotEqual(ShellSessionState.Connected, shell.State);
@@ -59,6 +61,11 @@ namespace ComponentPro.Telnet.Tests
                 Assert.Equal(ShellSessionState.Connected, shell.State);
                 Wait.Until(() => server[1].Closed);
                 Assert.False(server[0].Closed);
+
+                server[0].Close();
+                Wait.Until(() => shell.Channel.GetState() == ChannelState.Closed);
+                shell.Connect("127.0.0.1", server.Port);
+                Assert.False(server[2].Closed);
             }
         }
 
@@ -108,7 +115,7 @@ namespace ComponentPro.Telnet.Tests
         {
             TelnetShell shell = new TelnetShell();
             TelnetShell other = new TelnetShell();
-            IAsyncResult result = shell.BeginConnect("127.0.0.1", 23, null, null);
+            IAsyncResult result = shell.BeginConnect("127.0.0.1", 0, null, null);
             Assert.Throws<ArgumentNullException>(() => shell.EndConnect(null));
             Assert.Throws<ArgumentException>(() => other.EndConnect(result));
             Assert.Throws<ArgumentException>(() => shell.EndDisconnect(result));

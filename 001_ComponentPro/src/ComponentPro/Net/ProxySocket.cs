@@ -86,7 +86,12 @@ namespace ComponentPro.Net
 
         public override SocketState GetState()
         {
-            return _socket == null ? SocketState.Closed : SocketState.Connected;
+            // A socket that is readable with nothing to read has been closed by the server.
+            if (_socket == null || (_socket.Poll(0, SelectMode.SelectRead) && _socket.Available == 0))
+            {
+                return SocketState.Closed;
+            }
+            return SocketState.Connected;
         }
 
         public override bool Poll(int microSeconds, PollMode mode)
