@@ -246,7 +246,7 @@ namespace ComponentPro.Telnet.Tests
                 terminal.Type("\b");
                 terminal.BackspaceKey = TerminalBackspaceKey.Delete;
                 terminal.Type("\b");
-                string expected = "\u001b[A\u001bOA\u001b[B\u001bOC\u001b[1~\u001b[4~\u001b[H\u001b[Ow\b\x7f";
+                string expected = "\u001b[A\u001bOA\u001b[B\u001bOC\u001b[1~\u001b[4~\u001b[H\u001bOw\b\x7f";
                 peer.WaitFor(expected);
 
                 string[] functionKeys =
@@ -326,6 +326,12 @@ namespace ComponentPro.Telnet.Tests
                 terminal.Press(Keys.Insert | Keys.Shift);
                 peer.WaitFor("world" + Environment.NewLine + "second" + "world" + Environment.NewLine + "second");
 
+                // Dragged past the top left corner, the selection ends in the first cell.
+                terminal.Mouse("down", MouseButtons.Left, terminal.Cell(4, 1));
+                terminal.Mouse("move", MouseButtons.Left, new Point(-50, -50));
+                terminal.Mouse("up", MouseButtons.Left, new Point(-50, -50));
+                Assert.Equal("hello world" + Environment.NewLine + "secon", Clipboard.GetText());
+
                 terminal.AllowCopyingToClipboard = false;
                 terminal.AllowPastingFromClipboard = false;
                 terminal.Mouse("down", MouseButtons.Left, terminal.Cell(0, 0));
@@ -335,7 +341,7 @@ namespace ComponentPro.Telnet.Tests
                 terminal.Type("!");
                 peer.WaitFor("!");
                 Assert.EndsWith("second!", peer.Received);
-                Assert.Equal("world" + Environment.NewLine + "second", Clipboard.GetText());
+                Assert.Equal("hello world" + Environment.NewLine + "secon", Clipboard.GetText());
             }
         }
 

@@ -135,7 +135,19 @@ namespace ComponentPro.Net
                 throw new ProxySocketException(string.Format("The SOCKS5 proxy could not connect to {0}:{1}: {2}.", host, port, reason));
             }
             // The address the proxy bound, then its port.
-            int length = reply[3] == 1 ? 4 : reply[3] == 4 ? 16 : ReceiveAll(1)[0];
+            int length;
+            switch (reply[3])
+            {
+                case 1:
+                    length = 4;
+                    break;
+                case 4:
+                    length = 16;
+                    break;
+                default:
+                    length = ReceiveAll(1)[0];
+                    break;
+            }
             ReceiveAll(length + 2);
         }
 

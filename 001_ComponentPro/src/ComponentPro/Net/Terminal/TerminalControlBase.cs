@@ -356,7 +356,7 @@ namespace ComponentPro.Net.Terminal
 
         private bool InGrid(Point cell)
         {
-            return cell.X < Columns && cell.Y < Rows;
+            return cell.X >= 0 && cell.Y >= 0 && cell.X < Columns && cell.Y < Rows;
         }
 
         /// <summary>
@@ -415,9 +415,10 @@ namespace ComponentPro.Net.Terminal
             base.OnMouseMove(e);
             Point cell = CellAt(e.Location);
             Cursor = InGrid(cell) ? _cursorText : _cursorMouse;
-            if (_selecting && InGrid(cell))
+            if (_selecting)
             {
-                _selectionEnd = cell;
+                // Dragged past an edge, the selection ends at the grid's edge.
+                _selectionEnd = new Point(Math.Max(0, Math.Min(cell.X, Columns - 1)), Math.Max(0, Math.Min(cell.Y, Rows - 1)));
                 Invalidate();
             }
         }
@@ -494,7 +495,21 @@ namespace ComponentPro.Net.Terminal
             if (format == TerminalCaptureFileFormat.Unknown)
             {
                 string extension = Path.GetExtension(fileName).TrimStart('.').ToUpperInvariant();
-                extension = extension == "HTM" ? "HTML" : extension == "JPG" ? "JPEG" : extension == "TIF" ? "TIFF" : extension == "ANS" ? "ANSI" : extension;
+                switch (extension)
+                {
+                    case "HTM":
+                        extension = "HTML";
+                        break;
+                    case "JPG":
+                        extension = "JPEG";
+                        break;
+                    case "TIF":
+                        extension = "TIFF";
+                        break;
+                    case "ANS":
+                        extension = "ANSI";
+                        break;
+                }
                 format = (TerminalCaptureFileFormat)Enum.Parse(typeof(TerminalCaptureFileFormat), extension);
             }
             if (format == TerminalCaptureFileFormat.HTML || format == TerminalCaptureFileFormat.ANSI)
@@ -686,18 +701,21 @@ namespace ComponentPro.Net.Terminal
 
         private string KeySequence(Keys key, bool control)
         {
+            string cursorKey = Screen.ApplicationCursorKeys ? "\x1bO" : "\x1b[";
             switch (key)
             {
                 case Keys.Up:
+                    return cursorKey + "A";
                 case Keys.Down:
+                    return cursorKey + "B";
                 case Keys.Right:
+                    return cursorKey + "C";
                 case Keys.Left:
-                    string letter = "ABCD"[Array.IndexOf(new[] { Keys.Up, Keys.Down, Keys.Right, Keys.Left }, key)].ToString();
-                    return (Screen.ApplicationCursorKeys ? "\x1bO" : "\x1b[") + letter;
+                    return cursorKey + "D";
                 case Keys.Home:
                     return _homeAndEndKeys == TerminalHomeAndEndKeys.Rxvt ? "\x1b[H" : "\x1b[1~";
                 case Keys.End:
-                    return _homeAndEndKeys == TerminalHomeAndEndKeys.Rxvt ? "\x1b[Ow" : "\x1b[4~";
+                    return _homeAndEndKeys == TerminalHomeAndEndKeys.Rxvt ? "\x1bOw" : "\x1b[4~";
                 case Keys.Insert:
                     return "\x1b[2~";
                 case Keys.Delete:
