@@ -207,18 +207,8 @@ namespace ComponentPro.Net.Terminal
 			// these values even if the connection then fails.
 			host = serverName;
 			port = serverPort;
-			SetState(ShellSessionState.Connecting);
-			try
-			{
-				// Same sequence as Connect(): a fresh TelnetChannel built from the updated fields.
-				ConnectProcessor(new TelnetChannel(Proxy, host, port, Timeout));
-			}
-			catch
-			{
-				EndFailedConnect();
-				throw;
-			}
-			SetState(ShellSessionState.Connected);
+			// Same sequence as Connect(): a fresh TelnetChannel built from the updated fields.
+			Connect();
 		}
 
 		/// <summary>
