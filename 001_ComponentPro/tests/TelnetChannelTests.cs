@@ -24,7 +24,7 @@ namespace ComponentPro.Telnet.Tests
         {
             using (TestServer server = new TestServer())
             {
-                TerminalOptions options = new TerminalOptions { TerminalName = "tterm" };
+                TerminalOptions options = new TerminalOptions { TerminalName = "tterm", BreakSequence = BreakSequence.IAC_INTERRUPT_PROCESS };
                 TelnetChannel channel = new TelnetChannel(null, "127.0.0.1", server.Port, 5000, TerminalEmulation.Vt100, options, 80, 24);
                 TestServer.Peer peer = server[0];
                 peer.WaitFor(Iac + "\xfd\x01");
@@ -39,6 +39,16 @@ namespace ComponentPro.Telnet.Tests
                                   Iac + "\xfb\x1f" + Iac + "\xfa\x1f\x00\x50\x00\x18" + Iac + "\xf0" +
                                   Iac + "\xfb\x20" + Iac + "\xfa\x20\x00" + "38400,38400" + Iac + "\xf0" +
                                   Iac + "\xfd\x00" + Iac + "\xfd\x03" + Iac + "\xfc\x63" + Iac + "\xfe\x63";
+                peer.WaitFor(expected);
+                Assert.Equal(expected, peer.Received);
+
+                // A subnegotiation split across two reads is still answered; the break is IAC IP.
+                peer.Send(Iac + "\xfa\x18");
+                channel.Poll(1000000);
+                peer.Send("\x01" + Iac + "\xf0" + "d");
+                Assert.Equal("d", ReceiveAll(channel, 1));
+                channel.SendBreak(0);
+                expected += Iac + "\xfa\x18\x00tterm" + Iac + "\xf0" + Iac + "\xf4";
                 peer.WaitFor(expected);
                 Assert.Equal(expected, peer.Received);
                 channel.Close();

@@ -39,6 +39,20 @@ namespace ComponentPro.Telnet.Tests
         }
 
         [Fact]
+        public void ConnectAgainGoesThroughTheConstructorsProxy()
+        {
+            using (TestServer server = new TestServer())
+            using (TestProxy proxy = new TestProxy(ProxyType.Socks4))
+            using (TelnetShell shell = new TelnetShell("127.0.0.1", server.Port, new WebProxyEx { Server = "127.0.0.1", Port = proxy.Port, ProxyType = ProxyType.Socks4 }, 5000))
+            {
+                shell.Disconnect();
+                proxy.Request = null;
+                shell.Connect();
+                Assert.NotNull(proxy.Request);
+            }
+        }
+
+        [Fact]
         public void PortWithoutServerGivesTelnetException()
         {
             // Connect(host) takes and stores port 23; it goes through a proxy on port 0, where nothing can listen.

@@ -69,6 +69,8 @@ namespace ComponentPro.Net
         private int _readIndex;
         private int _dataLength;
         private ProtocolState state;
+        private byte subnegotiationCommand = THIS_IAC;
+        private TelnetOption subnegotiationOption;
 
         private readonly byte[] _inputBuffer = new byte[16384];
 
@@ -129,10 +131,12 @@ namespace ComponentPro.Net
             }
             catch (SocketException ex)
             {
+                _socket.Close();
                 throw ConvertException(ex);
             }
             catch (Exception ex)
             {
+                _socket.Close();
                 ConvertException(ex);
                 throw;
             }
@@ -580,9 +584,6 @@ namespace ComponentPro.Net
 
         public void ProcessCommand(byte[] buffer, ref int index, int bufferLength, byte[] output, ref int offset, ref int count)
         {
-            byte subnegotiationCommand = THIS_IAC;
-            TelnetOption subnegotiationOption = null;
-
             while (index < bufferLength)
             {
                 byte nextChar = buffer[index++];
@@ -713,6 +714,7 @@ namespace ComponentPro.Net
 
                     case ProtocolState.WillReadSubnegotiationCommand:
                         subnegotiationOption = GetOption(nextChar);
+                        subnegotiationCommand = THIS_IAC;
                         state = ProtocolState.WillReadSubnegotiationData;
                         break;
 
@@ -916,7 +918,7 @@ namespace ComponentPro.Net
             return option;
         }
 
-        private static readonly byte[] InterruptProcessSequence = new byte[] { 129 };
+        private static readonly byte[] InterruptProcessSequence = new byte[] { THIS_IAC, THIS_IP };
         private static readonly byte[] IacBreakSequence = new byte[] { THIS_IAC, THIS_BREAK };
         private static readonly byte[] CtrlCSequence = new byte[] { 3 };
         private static readonly byte[] CtrlXSequence = new byte[] { 24 };

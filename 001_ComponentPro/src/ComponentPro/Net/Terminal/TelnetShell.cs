@@ -118,6 +118,7 @@ namespace ComponentPro.Net.Terminal
 		{
 			// Keeps the values also handed to the base connection object, so a later parameterless
 			// Connect() reuses them.
+			webProxy = proxy;
 			host = serverName;
 			port = serverPort;
 			// Stored so that every Connect overload passes the same Timeout to TelnetChannel. The three
