@@ -48,7 +48,7 @@ Public Class MainForm
 
     Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
         If Not (_exception) Then
-            If tsbLogin.Visible = True Then
+            If tsbLogout.Visible = True Then
                 Disconnect()
 
                 While _connected
@@ -125,7 +125,7 @@ Public Class MainForm
         Util.SaveProperty("KeysMode", Fix(tc.KeysMode))
         Util.SaveProperty("HEKeysMode", Fix(tc.HomeAndEndKeys))
         Util.SaveProperty("BackspaceKey", Fix(tc.BackspaceKey))
-        Util.SaveProperty("Encoding", tc.Encoding.BodyName)
+        Util.SaveProperty("Encoding", tc.Encoding.WebName)
         Util.SaveProperty("CharWrapMode", tc.AutoWrap)
         Util.SaveProperty("LocalEcho", tc.LocalEcho)
         Util.SaveProperty("CursorColor", tc.NormalCursorColorIndex)

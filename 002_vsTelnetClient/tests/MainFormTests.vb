@@ -203,11 +203,20 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub ClosingSavesTheLoginAndTheSettingsForTheNextStart()
+        Dim session As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".ans")
         Using server As New TelnetServer()
             Dim form As MainForm = Connect(server)
             form.tc.TerminalName = "saved"
-            form.tc.Encoding = Text.Encoding.UTF8
+            form.tc.Encoding = Text.Encoding.GetEncoding("windows-1251")
+            ' Closing while connected ends the session and the recording.
+            Answer(SaveAs(session))
+            Click(form, "Start")
+            server.Send("recorded")
+            WaitFor(Function() form.tc.Screen.ToString().StartsWith("recorded"))
             form.Close()
+            WaitFor(Function() server.Closed)
+            IO.File.AppendAllText(session, " and closed")
+            Assert.Equal("recorded and closed", IO.File.ReadAllText(session))
             Using again As MainForm = Start()
                 Dim shown As String = Nothing
                 Answer(Sub(dialog)
@@ -217,7 +226,7 @@ Public Class MainFormTests
                 Click(again, "Connect")
                 Assert.Equal("127.0.0.1:" & server.Port, shown)
                 Assert.Equal("saved", again.tc.TerminalName)
-                Assert.Equal("utf-8", again.tc.Encoding.WebName)
+                Assert.Equal("windows-1251", again.tc.Encoding.WebName)
             End Using
         End Using
     End Sub

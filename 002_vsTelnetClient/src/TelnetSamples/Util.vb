@@ -38,16 +38,18 @@ Namespace TelnetSamples
 
         Public Shared Sub SaveProperty(ByVal keyName As String, ByVal value As Object)
             Try
-                Dim pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
-                pKey.SetValue(keyName, value)
+                Using pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
+                    pKey.SetValue(keyName, value)
+                End Using
             Catch
             End Try
         End Sub
 
         Public Shared Function GetProperty(ByVal keyName As String, ByVal defaultValue As Object) As Object
             Try
-                Dim pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
-                Return pKey.GetValue(keyName, defaultValue)
+                Using pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
+                    Return pKey.GetValue(keyName, defaultValue)
+                End Using
             Catch
                 Return defaultValue
             End Try
@@ -59,8 +61,9 @@ Namespace TelnetSamples
 
         Public Shared Function GetIntProperty(ByVal keyName As String, ByVal defaultValue As Integer) As Integer
             Try
-                Dim pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
-                Return Integer.Parse(pKey.GetValue(keyName, defaultValue).ToString())
+                Using pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
+                    Return Integer.Parse(pKey.GetValue(keyName, defaultValue).ToString())
+                End Using
             Catch
                 Return defaultValue
             End Try
@@ -68,8 +71,9 @@ Namespace TelnetSamples
 
         Public Shared Function GetLongProperty(ByVal keyName As String, ByVal defaultValue As Long) As Long
             Try
-                Dim pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
-                Return Long.Parse(pKey.GetValue(keyName, defaultValue).ToString())
+                Using pKey As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\LANVITRO\TelnetClient")
+                    Return Long.Parse(pKey.GetValue(keyName, defaultValue).ToString())
+                End Using
             Catch
                 Return defaultValue
             End Try
