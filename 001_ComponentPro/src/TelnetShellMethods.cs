@@ -12,8 +12,7 @@ static class TelnetShellMethods
     /// </summary>
     static TelnetShellMethods()
     {
-        Type shellType = typeof(ComponentPro.Net.Terminal.TelnetShell);
-        ConnectMethod = shellType.GetMethod("Connect", new Type[] { typeof(string), typeof(int) });
+        ConnectMethod = typeof(ComponentPro.Net.Terminal.TelnetShell).GetMethod("Connect", new Type[] { typeof(string), typeof(int) });
         DisconnectMethod = typeof(ComponentPro.Net.Terminal.TelnetShell).GetMethod("Disconnect", new Type[0]);
     }
 }

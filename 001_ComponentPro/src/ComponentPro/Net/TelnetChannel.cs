@@ -36,22 +36,22 @@ namespace ComponentPro.Net
         private const byte OPTION_AUTHENTICATION = 37;
         private const byte OPTION_NEW_ENVIRONMENT = 39;
 
-        private const byte THIS_SE = 240;
-        private const byte THIS_NOP = 241;
-        private const byte THIS_DATA_MARK = 242;
-        private const byte THIS_BREAK = 243;
-        private const byte THIS_IP = 244;
-        private const byte THIS_ABORT_OUTPUT = 245;
-        private const byte THIS_ARE_YOU_THERE = 246;
-        private const byte THIS_ERASE_CHARACTER = 247;
-        private const byte THIS_ERASE_LINE = 248;
-        private const byte THIS_GO_AHEAD = 249;
-        private const byte THIS_SB = 250;
-        private const byte THIS_WILL = 251;
-        private const byte THIS_WONT = 252;
-        private const byte THIS_DO = 253;
-        private const byte THIS_DONT = 254;
-        private const byte THIS_IAC = 255;
+        private const byte COMMAND_SE = 240;
+        private const byte COMMAND_NOP = 241;
+        private const byte COMMAND_DATA_MARK = 242;
+        private const byte COMMAND_BREAK = 243;
+        private const byte COMMAND_IP = 244;
+        private const byte COMMAND_ABORT_OUTPUT = 245;
+        private const byte COMMAND_ARE_YOU_THERE = 246;
+        private const byte COMMAND_ERASE_CHARACTER = 247;
+        private const byte COMMAND_ERASE_LINE = 248;
+        private const byte COMMAND_GO_AHEAD = 249;
+        private const byte COMMAND_SB = 250;
+        private const byte COMMAND_WILL = 251;
+        private const byte COMMAND_WONT = 252;
+        private const byte COMMAND_DO = 253;
+        private const byte COMMAND_DONT = 254;
+        private const byte COMMAND_IAC = 255;
 
         private const byte SUBNEGOTIATION_IS = 0;
         private const byte SUBNEGOTIATION_SEND = 1;
@@ -69,7 +69,7 @@ namespace ComponentPro.Net
         private int _readIndex;
         private int _dataLength;
         private ProtocolState state;
-        private byte subnegotiationCommand = THIS_IAC;
+        private byte subnegotiationCommand = COMMAND_IAC;
         private TelnetOption subnegotiationOption;
 
         private readonly byte[] _inputBuffer = new byte[16384];
@@ -175,7 +175,7 @@ namespace ComponentPro.Net
 
         private bool HasPendingData(byte[] buffer, int index, int bufferLength)
         {
-            if (state == ProtocolState.WillReadIAC && buffer[index] != THIS_IAC)
+            if (state == ProtocolState.WillReadIAC && buffer[index] != COMMAND_IAC)
             {
                 // for performance
                 return true;
@@ -193,8 +193,8 @@ namespace ComponentPro.Net
                         {
                             switch (buffer[index])
                             {
-                                case THIS_ERASE_CHARACTER:
-                                case THIS_IAC:
+                                case COMMAND_ERASE_CHARACTER:
+                                case COMMAND_IAC:
                                     return true;
                                 default:
                                     return false;
@@ -253,7 +253,7 @@ namespace ComponentPro.Net
                 if(_commandBuffer == null)
                 {
                     _commandBuffer = new byte[64];
-                    _commandBuffer[0] = THIS_IAC;
+                    _commandBuffer[0] = COMMAND_IAC;
                 }
 
                 return _commandBuffer;
@@ -450,7 +450,7 @@ namespace ComponentPro.Net
                     ProcessCommand(_inputBuffer, ref _readIndex, _dataLength, buffer, ref offset, ref received);
                 }
 
-                iacIndex = Array.IndexOf<byte>(_inputBuffer, THIS_IAC, _readIndex, _dataLength - _readIndex);
+                iacIndex = Array.IndexOf<byte>(_inputBuffer, COMMAND_IAC, _readIndex, _dataLength - _readIndex);
                 if (iacIndex > _readIndex)
                 {
                     chunk = Math.Min(iacIndex - _readIndex, count - received);
@@ -598,32 +598,32 @@ namespace ComponentPro.Net
                         {
                             switch (nextChar)
                             {
-                                case THIS_IAC:
+                                case COMMAND_IAC:
                                     output[offset++] = nextChar;
                                     count++;
                                     state = ProtocolState.WillReadIAC;
                                     return;
 
-                                case THIS_ERASE_CHARACTER:
+                                case COMMAND_ERASE_CHARACTER:
                                     output[offset++] = CHAR_DELETE;
                                     count++;
                                     state = ProtocolState.WillReadIAC;
                                     return;
 
-                                case THIS_SB:
+                                case COMMAND_SB:
                                     state = ProtocolState.WillReadSubnegotiationCommand;
                                     break;
 
-                                case THIS_WILL:
+                                case COMMAND_WILL:
                                     state = ProtocolState.WillReadWillCommand;
                                     break;
-                                case THIS_DO:
+                                case COMMAND_DO:
                                     state = ProtocolState.WillReadDoCommand;
                                     break;
-                                case THIS_WONT:
+                                case COMMAND_WONT:
                                     state = ProtocolState.WillReadWontCommand;
                                     break;
-                                case THIS_DONT:
+                                case COMMAND_DONT:
                                     state = ProtocolState.WillReadDontCommand;
                                     break;
 
@@ -714,7 +714,7 @@ namespace ComponentPro.Net
 
                     case ProtocolState.WillReadSubnegotiationCommand:
                         subnegotiationOption = GetOption(nextChar);
-                        subnegotiationCommand = THIS_IAC;
+                        subnegotiationCommand = COMMAND_IAC;
                         state = ProtocolState.WillReadSubnegotiationData;
                         break;
 
@@ -724,13 +724,13 @@ namespace ComponentPro.Net
                             {
                                 case SUBNEGOTIATION_IS:
                                 case SUBNEGOTIATION_SEND:
-                                    if (subnegotiationCommand == THIS_IAC)
+                                    if (subnegotiationCommand == COMMAND_IAC)
                                     {
                                         subnegotiationCommand = nextChar;
                                     }
                                     break;
 
-                                case THIS_IAC:
+                                case COMMAND_IAC:
                                     state = ProtocolState.WillReadSubnegotiationIAC;
                                     break;
                             }
@@ -740,11 +740,11 @@ namespace ComponentPro.Net
                     case ProtocolState.WillReadSubnegotiationIAC:
                         switch (nextChar)
                         {
-                            case THIS_SE:
+                            case COMMAND_SE:
                                 state = ProtocolState.WillReadIAC;
                                 break;
 
-                            case THIS_IAC:
+                            case COMMAND_IAC:
                                 state = ProtocolState.WillReadSubnegotiationData;
                                 break;
 
@@ -828,36 +828,36 @@ namespace ComponentPro.Net
             switch (side.Code)
             {
                 case OPTION_TERMINAL_TYPE:
-                    CommandBuffer[1] = THIS_SB;
+                    CommandBuffer[1] = COMMAND_SB;
                     CommandBuffer[2] = side.Code;
                     CommandBuffer[3] = SUBNEGOTIATION_IS;
                     length = 4;
                     description = WriteTerminalType(CommandBuffer, ref length, false);
-                    CommandBuffer[length++] = THIS_IAC;
-                    CommandBuffer[length++] = THIS_SE;
+                    CommandBuffer[length++] = COMMAND_IAC;
+                    CommandBuffer[length++] = COMMAND_SE;
                     Trace(TraceEventType.Verbose, "Sending Terminal Type IS Subnegotiation ({0}).", description);
                     SendToSocket(CommandBuffer, 0, length, SocketFlags.None);
                     return;
 
                 case OPTION_WINDOW_SIZE:
-                    CommandBuffer[1] = THIS_SB;
+                    CommandBuffer[1] = COMMAND_SB;
                     CommandBuffer[2] = side.Code;
                     length = 3;
                     description = WriteWindowSize(CommandBuffer, ref length, false);
-                    CommandBuffer[length++] = THIS_IAC;
-                    CommandBuffer[length++] = THIS_SE;
+                    CommandBuffer[length++] = COMMAND_IAC;
+                    CommandBuffer[length++] = COMMAND_SE;
                     Trace(TraceEventType.Verbose, "Sending Subnegotiation About Window Size ({0}).", description);
                     SendToSocket(CommandBuffer, 0, length, SocketFlags.None);
                     return;
 
                 case OPTION_TERMINAL_SPEED:
-                    CommandBuffer[1] = THIS_SB;
+                    CommandBuffer[1] = COMMAND_SB;
                     CommandBuffer[2] = side.Code;
                     CommandBuffer[3] = SUBNEGOTIATION_IS;
                     length = 4;
                     description = WriteTerminalSpeed(CommandBuffer, ref length, false);
-                    CommandBuffer[length++] = THIS_IAC;
-                    CommandBuffer[length++] = THIS_SE;
+                    CommandBuffer[length++] = COMMAND_IAC;
+                    CommandBuffer[length++] = COMMAND_SE;
                     Trace(TraceEventType.Verbose, "Sending Terminal Speed IS Subnegotiation ({0}).", description);
                     SendToSocket(CommandBuffer, 0, length, SocketFlags.None);
                     return;
@@ -879,13 +879,13 @@ namespace ComponentPro.Net
 
         private static void AdvanceEscaped(byte[] buffer, ref int index, bool escapeSe)
         {
-            if (buffer[index] == THIS_IAC)
+            if (buffer[index] == COMMAND_IAC)
             {
-                buffer[++index] = THIS_IAC;
+                buffer[++index] = COMMAND_IAC;
             }
-            if (escapeSe && buffer[index] == THIS_SE)
+            if (escapeSe && buffer[index] == COMMAND_SE)
             {
-                buffer[++index] = THIS_SE;
+                buffer[++index] = COMMAND_SE;
             }
             index++;
         }
@@ -918,8 +918,8 @@ namespace ComponentPro.Net
             return option;
         }
 
-        private static readonly byte[] InterruptProcessSequence = new byte[] { THIS_IAC, THIS_IP };
-        private static readonly byte[] IacBreakSequence = new byte[] { THIS_IAC, THIS_BREAK };
+        private static readonly byte[] InterruptProcessSequence = new byte[] { COMMAND_IAC, COMMAND_IP };
+        private static readonly byte[] IacBreakSequence = new byte[] { COMMAND_IAC, COMMAND_BREAK };
         private static readonly byte[] CtrlCSequence = new byte[] { 3 };
         private static readonly byte[] CtrlXSequence = new byte[] { 24 };
         private static readonly byte[] CtrlZSequence = new byte[] { 26 };
@@ -948,8 +948,8 @@ namespace ComponentPro.Net
         }
         private class LocalOptionSide : OptionSide
         {
-            public override byte AcceptCommand { get { return THIS_WILL; } }
-            public override byte RefuseCommand { get { return THIS_WONT; } }
+            public override byte AcceptCommand { get { return COMMAND_WILL; } }
+            public override byte RefuseCommand { get { return COMMAND_WONT; } }
             public override String AcceptCommandName { get { return "WILL"; } }
             public override String RefuseCommandName { get { return "WON'T"; } }
             public override bool IsLocal { get { return true; } }
@@ -958,8 +958,8 @@ namespace ComponentPro.Net
         }
         private class RemoteOptionSide : OptionSide
         {
-            public override byte AcceptCommand { get { return THIS_DO; } }
-            public override byte RefuseCommand { get { return THIS_DONT; } }
+            public override byte AcceptCommand { get { return COMMAND_DO; } }
+            public override byte RefuseCommand { get { return COMMAND_DONT; } }
             public override String AcceptCommandName { get { return "DO"; } }
             public override String RefuseCommandName { get { return "DON'T"; } }
             public override bool IsLocal { get { return false; } }

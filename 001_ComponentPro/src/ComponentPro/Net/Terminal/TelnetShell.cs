@@ -334,7 +334,7 @@ namespace ComponentPro.Net.Terminal
 					// readers share one instance.
 					if (webProxy == null)
 					{
-						webProxy = new Net.WebProxyEx();
+						webProxy = new WebProxyEx();
 					}
 					return webProxy as WebProxyEx;
 				}

@@ -508,7 +508,7 @@ namespace ComponentPro.Net.Terminal
 					// reading at the same time get the same instance.
 					if (webProxy == null)
 					{
-						webProxy = new Net.WebProxyEx();
+						webProxy = new WebProxyEx();
 					}
 					return webProxy as WebProxyEx;
 				}
