@@ -25,7 +25,7 @@ Public Class MainForm
 
     Private Sub tc_StateChanged(ByVal sender As Object, ByVal e As ComponentPro.Net.Terminal.ShellSessionStateChangedEventArgs) Handles tc.StateChanged
         Trace.WriteLine(String.Format("Changed from {0} to {1}", e.OldState.ToString(), e.State.ToString()))
-        If e.State = 0 Then
+        If e.State = ShellSessionState.Disconnected Then
             tc.Screen.WriteLine()
             tc.Screen.Write("Session has been closed.")
             EnableDialog(True)
@@ -120,18 +120,18 @@ Public Class MainForm
     Sub SaveConfig()
         Util.SaveProperty("Timeout", tc.Timeout)
         Util.SaveProperty("TerminalName", tc.TerminalName)
-        Util.SaveProperty("NewLineType", Fix(tc.NewLineType))
-        Util.SaveProperty("CursorKeys", Fix(tc.CursorKeys))
-        Util.SaveProperty("KeysMode", Fix(tc.KeysMode))
-        Util.SaveProperty("HEKeysMode", Fix(tc.HomeAndEndKeys))
-        Util.SaveProperty("BackspaceKey", Fix(tc.BackspaceKey))
+        Util.SaveProperty("NewLineType", CInt(tc.NewLineType))
+        Util.SaveProperty("CursorKeys", CInt(tc.CursorKeys))
+        Util.SaveProperty("KeysMode", CInt(tc.KeysMode))
+        Util.SaveProperty("HEKeysMode", CInt(tc.HomeAndEndKeys))
+        Util.SaveProperty("BackspaceKey", CInt(tc.BackspaceKey))
         Util.SaveProperty("Encoding", tc.Encoding.WebName)
         Util.SaveProperty("CharWrapMode", tc.AutoWrap)
         Util.SaveProperty("LocalEcho", tc.LocalEcho)
         Util.SaveProperty("CursorColor", tc.NormalCursorColorIndex)
         Util.SaveProperty("BackColor", tc.BackColorIndex)
         Util.SaveProperty("ForeColor", tc.ForeColorIndex)
-        Util.SaveProperty("Cursor", Fix(tc.CursorStyles))
+        Util.SaveProperty("Cursor", CInt(tc.CursorStyles))
         Util.SaveProperty("AllowCopying", tc.AllowCopyingToClipboard)
         Util.SaveProperty("AllowPasting", tc.AllowPastingFromClipboard)
     End Sub
@@ -139,18 +139,18 @@ Public Class MainForm
     Sub LoadConfig()
         tc.Timeout = Util.GetIntProperty("Timeout", 30000)
         tc.TerminalName = CStr(Util.GetProperty("TerminalName", "tterm"))
-        tc.NewLineType = Util.GetIntProperty("NewLineType", Fix(TerminalNewLineType.Carriage))
-        tc.CursorKeys = Util.GetIntProperty("CursorKeys", Fix(TerminalCursorKeys.All))
-        tc.KeysMode = Util.GetIntProperty("KeysMode", Fix(TerminalKeysMode.Normal))
-        tc.HomeAndEndKeys = Util.GetIntProperty("HEKeysMode", Fix(TerminalHomeAndEndKeys.Normal))
-        tc.BackspaceKey = Util.GetIntProperty("BackspaceKey", Fix(TerminalBackspaceKey.Backspace))
+        tc.NewLineType = Util.GetIntProperty("NewLineType", CInt(TerminalNewLineType.Carriage))
+        tc.CursorKeys = Util.GetIntProperty("CursorKeys", CInt(TerminalCursorKeys.All))
+        tc.KeysMode = Util.GetIntProperty("KeysMode", CInt(TerminalKeysMode.Normal))
+        tc.HomeAndEndKeys = Util.GetIntProperty("HEKeysMode", CInt(TerminalHomeAndEndKeys.Normal))
+        tc.BackspaceKey = Util.GetIntProperty("BackspaceKey", CInt(TerminalBackspaceKey.Backspace))
         tc.Encoding = System.Text.Encoding.GetEncoding(CStr(Util.GetProperty("Encoding", "iso-8859-1")))
         tc.AutoWrap = CStr(Util.GetProperty("CharWrapMode", "True")) = "True"
         tc.LocalEcho = CStr(Util.GetProperty("LocalEcho", "False")) = "True"
         tc.NormalCursorColorIndex = Util.GetIntProperty("CursorColor", CInt(TerminalDefaultColor.Default))
         tc.BackColorIndex = Util.GetIntProperty("BackColor", CInt(TerminalDefaultColor.Black))
         tc.ForeColorIndex = Util.GetIntProperty("ForeColor", CInt(TerminalDefaultColor.White))
-        tc.CursorStyles = Util.GetIntProperty("Cursor", Fix(TerminalCursorStyles.Normal))
+        tc.CursorStyles = Util.GetIntProperty("Cursor", CInt(TerminalCursorStyles.Normal))
         tc.AllowCopyingToClipboard = CStr(Util.GetProperty("AllowCopying", "True")) = "True"
         tc.AllowPastingFromClipboard = CStr(Util.GetProperty("AllowPasting", "True")) = "True"
     End Sub

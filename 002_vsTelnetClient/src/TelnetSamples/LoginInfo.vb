@@ -12,15 +12,15 @@ Namespace TelnetSamples
         Public Property ProxyType As ProxyType
         Public Property ProxyMethod As ProxyHttpConnectAuthMethod
         Public Sub SaveConfig()
-            Util.SaveProperty("Server", [Server])
-            Util.SaveProperty("Port", [Port])
-            Util.SaveProperty("ProxyServer", [ProxyServer])
-            Util.SaveProperty("ProxyPort", [ProxyPort])
-            Util.SaveProperty("ProxyUser", [ProxyUser])
-            Util.SaveProperty("ProxyPassword", [ProxyPassword])
-            Util.SaveProperty("ProxyDomain", [ProxyDomain])
-            Util.SaveProperty("ProxyType", Fix([ProxyType]))
-            Util.SaveProperty("ProxyMethod", Fix([ProxyMethod]))
+            Util.SaveProperty("Server", Server)
+            Util.SaveProperty("Port", Port)
+            Util.SaveProperty("ProxyServer", ProxyServer)
+            Util.SaveProperty("ProxyPort", ProxyPort)
+            Util.SaveProperty("ProxyUser", ProxyUser)
+            Util.SaveProperty("ProxyPassword", ProxyPassword)
+            Util.SaveProperty("ProxyDomain", ProxyDomain)
+            Util.SaveProperty("ProxyType", CInt(ProxyType))
+            Util.SaveProperty("ProxyMethod", CInt(ProxyMethod))
         End Sub
         Public Shared Function LoadConfig() As LoginInfo
             Dim info As New LoginInfo()

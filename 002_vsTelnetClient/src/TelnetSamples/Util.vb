@@ -33,7 +33,7 @@ Namespace TelnetSamples
             ByVal nPos As Integer) As IntPtr
 
         Private Declare Function GetMenuItemCount Lib "User32" ( _
-            ByVal hWnd As IntPtr) As Integer
+            ByVal hMenu As IntPtr) As Integer
 
 
         Public Shared Sub SaveProperty(ByVal keyName As String, ByVal value As Object)

@@ -11,8 +11,7 @@ Namespace TelnetSamples.Pages
 
             For i As Integer = 0 To _encodingNames.Length - 1
                 Dim encodingName As String = _encodingNames(i)
-                Dim [listitem] As New EncodingListItem(encodingName)
-                cbxEncoding.Items.Add([listitem])
+                cbxEncoding.Items.Add(New EncodingListItem(encodingName))
             Next
         End Sub
 
@@ -42,7 +41,7 @@ Namespace TelnetSamples.Pages
                     Dim timeoutValue As Integer
 
                     Try
-                        timeoutValue = Integer.Parse([txtTimeout].Text)
+                        timeoutValue = Integer.Parse(txtTimeout.Text)
                     Catch exc As Exception
                         Util.ShowError(exc, "Invalid Timeout")
                         Return
@@ -61,15 +60,15 @@ Namespace TelnetSamples.Pages
 
                 Me.txtTerminalName.Text = _ctrl.TerminalName
 
-                Me.cbxNewLineType.SelectedIndex = CInt(Fix(_ctrl.NewLineType))
+                Me.cbxNewLineType.SelectedIndex = CInt(_ctrl.NewLineType)
 
-                Me.cbxCursorKey.SelectedIndex = CInt(Fix(_ctrl.CursorKeys))
+                Me.cbxCursorKey.SelectedIndex = CInt(_ctrl.CursorKeys)
 
-                Me.cbxKeyMode.SelectedIndex = CInt(Fix(_ctrl.KeysMode))
+                Me.cbxKeyMode.SelectedIndex = CInt(_ctrl.KeysMode)
 
-                Me.cbxHomeEndKeys.SelectedIndex = CInt(Fix(_ctrl.HomeAndEndKeys))
+                Me.cbxHomeEndKeys.SelectedIndex = CInt(_ctrl.HomeAndEndKeys)
 
-                Me.cbxBackspaceKey.SelectedIndex = CInt(Fix(_ctrl.BackspaceKey))
+                Me.cbxBackspaceKey.SelectedIndex = CInt(_ctrl.BackspaceKey)
 
                 For i As Integer = 0 To _encodingNames.Length - 1
                     Dim encodingName As String = _encodingNames(i)
@@ -89,11 +88,11 @@ Namespace TelnetSamples.Pages
         Public Overrides Sub Reset()
             Me.txtTimeout.Text = "30"
             Me.txtTerminalName.Text = "tterm"
-            Me.cbxNewLineType.SelectedIndex = CInt(Fix(TerminalNewLineType.CarriageReturnAndLineFeed))
-            Me.cbxCursorKey.SelectedIndex = CInt(Fix(TerminalCursorKeys.Application))
-            Me.cbxKeyMode.SelectedIndex = CInt(Fix(TerminalKeysMode.Vt400))
-            Me.cbxHomeEndKeys.SelectedIndex = CInt(Fix(TerminalHomeAndEndKeys.Standard))
-            Me.cbxBackspaceKey.SelectedIndex = CInt(Fix(TerminalBackspaceKey.ControlH))
+            Me.cbxNewLineType.SelectedIndex = CInt(TerminalNewLineType.CarriageReturnAndLineFeed)
+            Me.cbxCursorKey.SelectedIndex = CInt(TerminalCursorKeys.Application)
+            Me.cbxKeyMode.SelectedIndex = CInt(TerminalKeysMode.Vt400)
+            Me.cbxHomeEndKeys.SelectedIndex = CInt(TerminalHomeAndEndKeys.Standard)
+            Me.cbxBackspaceKey.SelectedIndex = CInt(TerminalBackspaceKey.ControlH)
             Me.cbxEncoding.SelectedIndex = 0
             Me.chkAutoWrap.Checked = True
             Me.chkLocalEcho.Checked = True
@@ -119,7 +118,7 @@ Namespace TelnetSamples.Pages
         End Sub
 
         Public Overrides Function ToString() As String
-            Return String.Format("{0} {1}", _encoding.HeaderName, [_encoding].EncodingName)
+            Return String.Format("{0} {1}", _encoding.HeaderName, _encoding.EncodingName)
         End Function
     End Class
 End Namespace
