@@ -28,7 +28,7 @@ Namespace TelnetSamples.Pages
                 Me.cbxForeColor.SelectedIndex = _ctrl.ForeColorIndex
                 Me.cbxBackColor.SelectedIndex = _ctrl.BackColorIndex
                 Me.cbxCursorColor.SelectedIndex = _ctrl.NormalCursorColorIndex
-                Me.cbxCursorStyle.SelectedIndex = CInt(Fix(_ctrl.CursorStyles))
+                Me.cbxCursorStyle.SelectedIndex = CInt(_ctrl.CursorStyles)
                 Me.chkAllowCopying.Checked = _ctrl.AllowCopyingToClipboard
                 Me.chkAllowPasting.Checked = _ctrl.AllowPastingFromClipboard
             End If
@@ -38,7 +38,7 @@ Namespace TelnetSamples.Pages
             Me.cbxForeColor.SelectedIndex = CInt(TerminalDefaultColor.White)
             Me.cbxBackColor.SelectedIndex = CInt(TerminalDefaultColor.Black)
             Me.cbxCursorColor.SelectedIndex = CInt(TerminalDefaultColor.Default)
-            Me.cbxCursorStyle.SelectedIndex = CInt(Fix(TerminalCursorStyles.Normal))
+            Me.cbxCursorStyle.SelectedIndex = CInt(TerminalCursorStyles.Normal)
             Me.chkAllowCopying.Checked = True
             Me.chkAllowPasting.Checked = True
         End Sub
